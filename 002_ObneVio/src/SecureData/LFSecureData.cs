@@ -1,0 +1,64 @@
+using System;
+using System.Text;
+
+namespace ObneVio.SecureData
+{
+  class LFSecureData
+  {
+    private const string m_strKey = "PLACEHOLDER_ENCRYPTION_KEY";
+    private LFSecureData() { }
+
+    /// <summary>
+    /// Encrypt string passed and return encrypted text
+    /// </summary>
+    /// <param name="strPlainText">
+    /// The string to be encrypted
+    /// </param>
+    public static string Encrypt(string strPlainText)
+    {
+      StringBuilder sbEncrypted = new StringBuilder("");
+      string strFormat = "{0:D3}";
+      int keyLength = m_strKey.Length;
+      int intCurCharVal;
+      for (int i = 0; i < strPlainText.Length; i++)
+      {
+        intCurCharVal = strPlainText[i] ^ m_strKey[i % keyLength];
+        if (intCurCharVal < 1000)
+        {
+          sbEncrypted.AppendFormat(strFormat, intCurCharVal);
+        }
+        else
+        {
+          throw new ArgumentOutOfRangeException(
+            "Character can't be encrypted: " + strPlainText[i] + 
+            " Position: " + i);
+        }
+      }
+
+      return sbEncrypted.ToString();
+    }
+
+    /// <summary>
+    /// Decrypt string passed and return plain text
+    /// </summary>
+    /// <param name="strEncrypted">
+    /// The string to be decrypted
+    /// </param>
+    public static string Decrypt(string strEncrypted)
+    {
+      int strLength = strEncrypted.Length/3;
+      StringBuilder strDecrypted = new StringBuilder("");
+      int keyLength = m_strKey.Length;
+      char intCurCharVal;
+      for (int i = 0; i < strLength; i++)
+      {
+        intCurCharVal = (char) ((strEncrypted[i * 3] - 48) * 100 + 
+          (strEncrypted[i * 3 + 1] - 48) * 10 + 
+          strEncrypted[i * 3 + 2] - 48);
+        strDecrypted.Append((char) (intCurCharVal ^ (m_strKey[i % keyLength])));
+      }
+
+      return strDecrypted.ToString();
+    }
+  }
+}
