@@ -291,7 +291,7 @@ Friend Class frmBrowseFolders
                                 ' will check here to see if the tag matches what we know are
                                 ' artificial nodes, and thus remove them.
                                 If CDbl(MyNode.FirstNode.Tag) = 0.0# Then
-                                    Me.tvwFolders.Nodes.Remove(MyNode.FirstNode)
+                                    MyNode.FirstNode.Remove()
                                 End If
                             End If
                             GetSubFolders(MyNode, False)
@@ -527,7 +527,7 @@ ErrHandler:
             ' will check here to see if the tag matches what we know are
             ' artificial nodes, and thus remove them.
             If CInt(pNode.FirstNode.Tag) = 0 Then
-                Me.tvwFolders.Nodes.Remove(pNode.FirstNode)
+                pNode.FirstNode.Remove()
                 GetSubFolders(pNode, False)
             End If
         End If
