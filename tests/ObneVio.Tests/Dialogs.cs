@@ -9,13 +9,15 @@ namespace ObneVio.Tests
 	/// Answers the modal windows (dialogs and message boxes) that the code under test opens, so no
 	/// test stops on one. While it lives, the newest modal window that has no result yet gets the
 	/// next answer: a DialogResult, or a Func&lt;Form, DialogResult&gt; that may fill the form first.
-	/// A window whose close was cancelled gets the next answer again. With no answer left, Cancel.
+	/// A window whose close was cancelled, or that is shown again, gets the next answer again (Mono
+	/// keeps a form's last DialogResult when it is shown again). With no answer left, Cancel.
 	/// Shown records each window as it is answered: a message box by its text, a form by its type.
 	/// </summary>
 	internal sealed class Dialogs : IDisposable
 	{
 		public readonly List<string> Shown = new List<string>();
 		private readonly Queue<object> m_answers;
+		private readonly List<Form> m_answered = new List<Form>();
 		private readonly Timer m_timer = new Timer();
 
 		public Dialogs(params object[] answers)
@@ -34,13 +36,28 @@ namespace ObneVio.Tests
 				if (f.Modal && f.Visible)
 					top = f;
 			}
-			if (top == null || top.DialogResult != DialogResult.None)
+			if (top == null || (m_answered.Contains(top) && top.DialogResult != DialogResult.None))
 				return;
+			if (!m_answered.Contains(top))
+			{
+				m_answered.Add(top);
+				top.VisibleChanged += OnVisibleChanged;
+			}
 			FieldInfo text = top.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance);
 			Shown.Add(text != null ? (string)text.GetValue(top) : top.GetType().Name);
 			object answer = m_answers.Count > 0 ? m_answers.Dequeue() : DialogResult.Cancel;
 			Func<Form, DialogResult> fill = answer as Func<Form, DialogResult>;
 			top.DialogResult = fill != null ? fill(top) : (DialogResult)answer;
+		}
+
+		private void OnVisibleChanged(object sender, EventArgs e)
+		{
+			Form form = (Form)sender;
+			if (!form.Visible)
+			{
+				m_answered.Remove(form);
+				form.VisibleChanged -= OnVisibleChanged;
+			}
 		}
 
 		private static IEnumerable<Form> FormsOf(FormCollection forms)
@@ -77,6 +94,13 @@ namespace ObneVio.Tests
 		public static object Get(object target, string strField)
 		{
 			return target.GetType().GetField(strField, BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Instance).GetValue(target);
+		}
+
+		/// <summary>Writes a field of any visibility, of an object or, when target is a Type, a static one.</summary>
+		public static void Set(object target, string strField, object value)
+		{
+			Type type = target as Type ?? target.GetType();
+			type.GetField(strField, BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.Static).SetValue(target is Type ? null : target, value);
 		}
 
 		public void Dispose()

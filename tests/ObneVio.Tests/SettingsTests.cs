@@ -27,11 +27,6 @@ namespace ObneVio.Tests
 			return Path.Combine(Environment.GetFolderPath(folder), @"Lf/Integration Express-DALVOTO/settings.xml");
 		}
 
-		private static void SetStoredPath(string strPath)
-		{
-			typeof(DALVOTOSettingsFile).GetField("s_strSettingsFile", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static).SetValue(null, strPath);
-		}
-
 		[Fact]
 		public void SavedSettingsReadBackWithCategoriesAndFields()
 		{
@@ -50,7 +45,7 @@ namespace ObneVio.Tests
 			tfr.DALVOTOField = "$datavendor$";
 			tfr.SetParentRow(cr);
 			settings.TemplateFields.AddTemplateFieldsRow(tfr);
-			SetStoredPath("settings.xml");
+			Dialogs.Set(typeof(DALVOTOSettingsFile), "s_strSettingsFile", "settings.xml");
 			DALVOTOSettingsFile.SaveSettings(settings);
 
 			LFSettings read = DALVOTOSettingsFile.GetSettings();
@@ -95,7 +90,7 @@ namespace ObneVio.Tests
 					if (Directory.Exists(strDir + ".saved"))
 						Directory.Move(strDir + ".saved", strDir);
 				}
-				SetStoredPath(null);
+				Dialogs.Set(typeof(DALVOTOSettingsFile), "s_strSettingsFile", null);
 			}
 		}
 	}

@@ -5,7 +5,7 @@ namespace ObneVio.SecureData
 {
   class LFSecureData
   {
-    private const string m_strKey = "PLACEHOLDER_ENCRYPTION_KEY";
+    private const string m_strKey = "<encryption-key>";
     private LFSecureData() { }
 
     /// <summary>

@@ -392,12 +392,14 @@ namespace ObneVio.EvvaTra.EvvaTra
 		#region ParseCommands
 		/// <summary>
 		/// Switches are matched on their first two characters, case-insensitively. Every argument
-		/// must be at least two characters long, or Substring throws.
+		/// must be at least two characters long, or Substring throws. A bad pause value is reported
+		/// once every argument is read, so the command file is still known and deleted.
 		/// </summary>
 		private static void ParseCommands(string[] args, out string strXMLFileName, out bool bForceLogin)
 		{
 			bForceLogin = false;
 			strXMLFileName = "";
+			BadPauseValueException badPause = null;
 
 			foreach ( string strParam in args )
 			{
@@ -418,7 +420,7 @@ namespace ObneVio.EvvaTra.EvvaTra
 					}
 					catch(Exception exc)
 					{
-						throw new BadPauseValueException(EvvaTraResources.GetString("BadPauseValue"), exc);
+						badPause = new BadPauseValueException(EvvaTraResources.GetString("BadPauseValue"), exc);
 					}
 				}
 				else
@@ -428,6 +430,8 @@ namespace ObneVio.EvvaTra.EvvaTra
 				
 
 			}
+			if (badPause != null)
+				throw badPause;
 		}
 		#endregion
 
@@ -621,9 +625,9 @@ namespace ObneVio.EvvaTra.EvvaTra
 			string htedocid = m_DALVOTOInfo.DocumentID;
 			ILFScanner iScanner;
 		
-			// Only the LFE scan type is supported; any other type throws before a scanner is set
+			// Only the Client scan type is supported; any other type throws before a scanner is set
 			// up.
-			if ( m_DALVOTOInfo.ScanType == DALVOTOInterface.LFEToScanType.LFE )
+			if ( m_DALVOTOInfo.ScanType == DALVOTOInterface.DALVOTOScanType.Client )
 			{
 				iScanner = new LFWScanner(m_ImageEnable);
 			}

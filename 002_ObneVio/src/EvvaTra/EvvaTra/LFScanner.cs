@@ -1,7 +1,7 @@
 using System;
 using System.Data.SqlClient;
 using System.Collections;
-using ObneVio.DALVOTOSettings;
+using ObneVio.EvvaTra.DALVOTOSettings;
 
 namespace ObneVio.EvvaTra.EvvaTra
 {

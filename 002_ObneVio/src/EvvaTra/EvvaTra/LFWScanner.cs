@@ -3,7 +3,6 @@ using System.Data;
 using System.Data.SqlClient;
 using System.Windows.Forms;
 
-using ObneVio.EvvaTra.ObneVioOL;
 using ObneVio.EvvaTra.EvvaTra;
 
 namespace ObneVio.EvvaTra.EvvaTra
