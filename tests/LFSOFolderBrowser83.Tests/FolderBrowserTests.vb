@@ -16,6 +16,13 @@ Public Class FolderBrowserTests
         Dim ctrl As New LFFolderBrowserCtrl()
         ctrl.DatabaseObject = New LFSO83Lib.LFApplicationClass().ConnectToDatabase("Repo", "localhost", "admin", "admin")
         ctrl.InitialPath = path
+        Return Browse(check, button, AddressOf ctrl.DisplayFolderBrowser)
+    End Function
+
+    ''' <summary>
+    ''' Runs show, which opens the browser; runs check on the shown browser, then clicks button.
+    ''' </summary>
+    Private Shared Function Browse(ByVal check As Action(Of frmBrowseFolders), ByVal button As String, ByVal show As Func(Of String)) As String
         Dim failure As Exception = Nothing
         Dim timer As New Timer() With {.Interval = 50}
         AddHandler timer.Tick, Sub()
@@ -30,7 +37,7 @@ Public Class FolderBrowserTests
                                    CType(f.Controls(button), Button).PerformClick()
                                End Sub
         timer.Start()
-        Browse = ctrl.DisplayFolderBrowser()
+        Browse = show()
         timer.Dispose()
         If failure IsNot Nothing Then Throw failure
     End Function
@@ -137,11 +144,38 @@ Public Class FolderBrowserTests
         Assert.Equal(Color.Blue.ToArgb(), CType(list.Images(index), Bitmap).GetPixel(0, 0).ToArgb())
     End Sub
 
-    <Fact>
-    Public Sub DialogKeepsItsLoginAndTakesItsTitleFromResources()
-        Using dlg As New DlgLFFolderBrowser("Repo", "admin", "secret", "Invoices")
-            Assert.Equal({"Repo", "admin", "secret", "Invoices"}, {gstrDatabase, gstrUserName, gstrPassword, gstrInitialPath})
+    <Theory>
+    <InlineData("cmdOK", "Repo\Invoices\2024", DialogResult.OK)>
+    <InlineData("cmdCancel", "", DialogResult.Cancel)>
+    Public Sub DialogConnectsWithItsLoginAndHandsBackTheChosenFolder(ByVal button As String, ByVal expected As String, ByVal result As DialogResult)
+        Using dlg As New DlgLFFolderBrowser("Repo", "admin", "admin", "Invoices\2024")
             Assert.Equal("Browse For Folder", dlg.Text)
+            Dim shown As DialogResult
+            Assert.Equal(expected, Browse(Sub(f) Assert.Equal("Repo\Invoices\2024", f.tvwFolders.SelectedNode.FullPath), button,
+                                          Function()
+                                              shown = dlg.ShowDialog()
+                                              Return dlg.SelectedFolder
+                                          End Function))
+            Assert.Equal(result, shown)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub DialogWithAWrongPasswordFailsToConnect()
+        Dim failure As Exception = Nothing
+        Dim handler As Threading.ThreadExceptionEventHandler = Sub(s, e) failure = e.Exception
+        AddHandler Application.ThreadException, handler
+        Try
+            ' The failure in Load goes to ThreadException and leaves the empty dialog up; close it.
+            Using dlg As New DlgLFFolderBrowser("Repo", "admin", "secret", ""), closer As New Timer() With {.Interval = 50}
+                AddHandler closer.Tick, Sub() If dlg.Visible Then dlg.Close()
+                closer.Start()
+                Browse(Sub(f)
+                       End Sub, "cmdCancel", Function() dlg.ShowDialog().ToString())
+            End Using
+        Finally
+            RemoveHandler Application.ThreadException, handler
+        End Try
+        Assert.IsType(Of Runtime.InteropServices.COMException)(failure)
     End Sub
 End Class
