@@ -85,6 +85,15 @@ namespace ObneVio.Tests
 			return DialogResult.OK;
 		}
 
+		/// <summary>Presses OK as the form's closing sees it; true when the close is refused.</summary>
+		private static bool CloseRefused(Form f)
+		{
+			f.DialogResult = DialogResult.OK;
+			CancelEventArgs e = new CancelEventArgs();
+			Dialogs.Call(f, "OnClosing", e);
+			return e.Cancel;
+		}
+
 		private static FormSettings Settings(LFSettings s)
 		{
 			FormSettings f = new FormSettings();
@@ -230,11 +239,7 @@ namespace ObneVio.Tests
 			DataView dv = (DataView)((DataGrid)Ctl(f, "dgLFFields")).DataSource;
 			Assert.Equal(5, dv.Count);
 			dv[0][1] = "$datavendor$";
-			f.DialogResult = DialogResult.OK;
-			CancelEventArgs e = new CancelEventArgs();
-			Dialogs.Call(f, "OnClosing", e);
-
-			Assert.False(e.Cancel);
+			Assert.False(CloseRefused(f));
 			Assert.Equal(new[] { "INV", "$hteid$", "DEFAULT", @"Invoices\$year$", "Invoice" }, new[] { cr.CategoryID, cr.DocumentName, cr.Volume, cr.Folder, cr.Template });
 			Assert.Equal("Vendor=$datavendor$", cr.GetTemplateFieldsRows()[0].LFField + "=" + cr.GetTemplateFieldsRows()[0].DALVOTOField);
 			Assert.Single(cr.GetTemplateFieldsRows());
@@ -251,14 +256,11 @@ namespace ObneVio.Tests
 		{
 			FormFields f = Fields(TorroVo.CreateNewCategory(NewSettings(), "NEW", false));
 			Fill(f, strID, strSkip);
-			f.DialogResult = DialogResult.OK;
-			CancelEventArgs e = new CancelEventArgs();
 			using (Dialogs d = new Dialogs(DialogResult.OK))
 			{
-				Dialogs.Call(f, "OnClosing", e);
+				Assert.True(CloseRefused(f));
 				Assert.Equal(new[] { TorroVo.GetString(strMessage) }, d.Shown);
 			}
-			Assert.True(e.Cancel);
 		}
 
 		[Theory]
@@ -337,14 +339,11 @@ namespace ObneVio.Tests
 			for (int i = 0; i < values.Length; i += 2)
 				Ctl(f, values[i]).Text = values[i + 1];
 			((RadioButton)Ctl(f, "radioDBSaveLogin")).Checked = true;
-			f.DialogResult = DialogResult.OK;
-			CancelEventArgs e = new CancelEventArgs();
 			using (Dialogs d = new Dialogs(DialogResult.OK))
 			{
-				Dialogs.Call(f, "OnClosing", e);
+				Assert.True(CloseRefused(f));
 				Assert.Equal(new[] { TorroVo.GetString(strMessage) }, d.Shown);
 			}
-			Assert.True(e.Cancel);
 			Assert.True(f.UserSettings.Settings[0].IsDBServerNull());
 		}
 
