@@ -5,6 +5,7 @@ using System.Data.SqlClient;
 using System.IO;
 using System.Reflection;
 using System.Threading;
+using System.Threading.Tasks;
 using System.Windows.Forms;
 using System.Xml;
 using LFIMAGEENABLE80Lib;
@@ -198,18 +199,21 @@ namespace ObneVio.Tests
 		}
 
 		/// <summary>
-		/// A remembered login is never verified (the licence stand-in refuses), so the dialog shows;
-		/// /l starts it with "remember" unchecked. An empty user name is remembered as &lt;wa&gt;.
+		/// A remembered login is never verified (the licence stand-in refuses, and with no handler
+		/// nothing verifies it), so the dialog shows; /l starts it with "remember" unchecked. An
+		/// empty user name is remembered as &lt;wa&gt;.
 		/// </summary>
 		[Theory]
-		[InlineData(false, "<wa>", "pw")]
-		[InlineData(true, "admin", "admin")]
-		public void LoginDialogRemembersEncryptedUnlessForced(bool bForce, string strStoredUser, string strStoredPassword)
+		[InlineData(false, true, "<wa>", "pw")]
+		[InlineData(false, false, "<wa>", "pw")]
+		[InlineData(true, true, "admin", "admin")]
+		public void LoginDialogRemembersEncryptedUnlessForced(bool bForce, bool bHandler, string strStoredUser, string strStoredPassword)
 		{
 			LoginInfoClass li = new LoginInfoClass();
 			li.Username = "admin";
 			li.Password = LFSecureData.Encrypt("admin");
-			DALVOTOInterface info = (DALVOTOInterface)Dialogs.Get(new EvvaTraApp(Cmd("View", "id=\"1\""), bForce), "m_DALVOTOInfo");
+			string path = Cmd("View", "id=\"1\"");
+			DALVOTOInterface info = bHandler ? (DALVOTOInterface)Dialogs.Get(new EvvaTraApp(path, bForce), "m_DALVOTOInfo") : new DALVOTOInterface(path);
 			bool bRemember = bForce;
 			using (Dialogs d = new Dialogs((Func<Form, DialogResult>)(f =>
 			{
@@ -281,8 +285,8 @@ namespace ObneVio.Tests
 				EvvaTraApp.Main(strArgs.Length == 0 ? new string[0] : strArgs.Replace("cmd", path).Split('|'));
 				Assert.StartsWith(strMessage, Assert.Single(d.Shown));
 			}
-			if (strArgs.Length == 0)
-				new Mutex(false, "ObneVio Integration Express-DALVOTO").ReleaseMutex(); // Main keeps it after the usage message
+			if (strArgs.Length == 0) // the mutex is released after the usage message too: another thread can take it
+				Assert.True(Task.Run(() => { Mutex m = new Mutex(false, "ObneVio Integration Express-DALVOTO"); bool b = m.WaitOne(0); if (b) m.ReleaseMutex(); return b; }).Result);
 			if (strArgs.Contains("cmd"))
 				Assert.False(File.Exists(path));
 		}
@@ -351,6 +355,17 @@ namespace ObneVio.Tests
 			Assert.DoesNotContain("ShowScanWindow", ClientLog());
 		}
 
+		[Fact]
+		public void ScanWithoutScanRightCreatesNothing()
+		{
+			string repo = Path.Combine(m_strDir, "repo/Repo.xml");
+			File.WriteAllText(repo, File.ReadAllText(repo).Replace(" LFFeatureRight_Scan", ""));
+			EvvaTraApp app = LoggedIn(new EvvaTraApp(Cmd("Scan", "id=\"2002\" app=\"AP\" catid=\"INV\""), false));
+			Assert.Equal(EvvaTraResources.GetString("NoScanRight"), Assert.Throws<EvvaTraApp.ActionFailedException>(() => app.ProcessCommand()).Message);
+			Assert.Null(RepoDoc("Invoice 2002"));
+			Assert.Null(Sql("SELECT LFID FROM DALVOTOLookup WHERE HTEID = @p0", "2002"));
+		}
+
 		/// <summary>A bad value asks Yes/No: Yes clears the field, No stops the scan.</summary>
 		[Theory]
 		[InlineData("Vendor", "ABCDEFGHIJKLMNOPQRSTU", DialogResult.Yes, "")]
@@ -377,6 +392,23 @@ namespace ObneVio.Tests
 			}
 			if (strExpected != null)
 				Assert.Equal(strExpected, fields[strField]);
+		}
+
+		/// <summary>Without a template, or without fields, nothing is checked or asked.</summary>
+		[Theory]
+		[InlineData(null, "Vendor")]
+		[InlineData("Invoice", null)]
+		public void FieldChecksNeedATemplateAndFields(string strTemplate, string strField)
+		{
+			LFWScanner s = Scanner("admin");
+			s.IndexCard = strTemplate;
+			if (strField != null)
+				s.AddIndexCardField(strField, "ABCDEFGHIJKLMNOPQRSTU");
+			using (Dialogs d = new Dialogs())
+			{
+				Dialogs.Call(s, "VerifyFields");
+				Assert.Empty(d.Shown);
+			}
 		}
 
 		/// <summary>Missing folders of the path are created; that needs the create folder right.</summary>

@@ -528,7 +528,8 @@ namespace ObneVio.EvvaTra.EvvaTra
 
                     // bVerified starts false, so a handler has to set it to true for the stored
                     // credentials to be accepted. Otherwise the login screen is shown.
-                    VerifyLogin(Database, m_strUserName, m_strPassword, ServerName, ref bVerified);
+                    if (VerifyLogin != null)
+                        VerifyLogin(Database, m_strUserName, m_strPassword, ServerName, ref bVerified);
                     if (!bVerified)
                     {
                         // Login info is wrong.  Show the login screen.

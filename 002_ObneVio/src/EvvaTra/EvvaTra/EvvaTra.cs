@@ -298,6 +298,10 @@ namespace ObneVio.EvvaTra.EvvaTra
 				// WaitOne below blocks until that instance releases it.
 				mutex = new Mutex(true, MUTEX_NAME, out bMutexWasCreated);
 
+				// The finally block releases the mutex only when this flag is set. WaitOne owns the
+				// mutex even when it throws AbandonedMutexException.
+				bGotMutex = true;
+
 				if ( ! bMutexWasCreated )
 				{
 					mutex.WaitOne(); // Wait until other instance finishes.
@@ -307,9 +311,6 @@ namespace ObneVio.EvvaTra.EvvaTra
 				{
 					throw new ApplicationException(EvvaTraResources.GetString("ErrorUsage"));
 				}
-
-				// The finally block releases the mutex only when this flag is set.
-				bGotMutex = true;
 
 				// The last argument that is not a /l or /p switch becomes the command file name.
 				ParseCommands(args, out szXMLFileName, out bForceLogin);

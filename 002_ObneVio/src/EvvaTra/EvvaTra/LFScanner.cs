@@ -20,7 +20,7 @@ namespace ObneVio.EvvaTra.EvvaTra
 		protected string m_strServerName;
 		protected string m_strFolder;
 		protected string m_strDatabaseType;
-		protected IDictionary m_dFields = null;
+		protected IDictionary m_dFields = new System.Collections.Specialized.ListDictionary();
 		protected string m_strDBServer;
 		protected string m_strDBDatabase;
 		protected string m_strDBUserName;

@@ -26,6 +26,7 @@ namespace ObneVio.EvvaTra.EvvaTra
         private LFIMAGEENABLE80Lib.IImageEnable m_ImageEnable ;
 
         private bool m_bCanCreateFolders = false;
+        private bool m_bCanCreateDocuments = false;
 
         #region Constructors
 
@@ -81,6 +82,12 @@ namespace ObneVio.EvvaTra.EvvaTra
 
           try
           {
+            // if fail, return error to DALVOTOScan requesting lfScan
+            if (!lfc.get_HasFeatureRight((LFSO83Lib.Feature_Right) FR_SCAN))
+            {
+              throw new EvvaTra.ActionFailedException(EvvaTraResources.GetString("NoScanRight"));
+            }
+
             // verify field values
             VerifyFields();
 
@@ -88,7 +95,7 @@ namespace ObneVio.EvvaTra.EvvaTra
             LFSO83Lib.ILFFolder lff;
             lff = CheckFolder();
 
-            if (!m_bCanCreateFolders)
+            if (!m_bCanCreateDocuments)
             {
               if (!lff.EffectiveRights.get_HasRight((LFSO83Lib.Access_Right) AR_CREATE_DOCUMENT))
               {
@@ -96,7 +103,7 @@ namespace ObneVio.EvvaTra.EvvaTra
               }
               else
               {
-                m_bCanCreateFolders = true;
+                m_bCanCreateDocuments = true;
               }
             }
 
@@ -142,12 +149,6 @@ namespace ObneVio.EvvaTra.EvvaTra
 				        string strMessage = string.Format(EvvaTraResources.GetString("TableInsertFailed"), m_strHTEID);
 				        throw new EvvaTra.TableInsertFailedException(strMessage, ex);
 			      }
-
-            // if fail, return error to DALVOTOScan requesting lfScan
-            if (!lfc.get_HasFeatureRight((LFSO83Lib.Feature_Right) FR_SCAN))
-            {
-              throw new EvvaTra.ActionFailedException(EvvaTraResources.GetString("NoScanRight"));
-            }
           }
           catch (Exception)
           {
@@ -256,6 +257,10 @@ namespace ObneVio.EvvaTra.EvvaTra
         /// </summary>
         private void VerifyFields()
         {
+          // Without a template no field values are set, so there is nothing to verify.
+          if ((m_strIndexCard == null) || (m_strIndexCard.Length == 0))
+            return;
+
           System.Collections.IList lstFailedFields = new System.Collections.ArrayList();
 
           LFSO83Lib.ILFTemplate lft = m_lfdb.GetTemplateByName(m_strIndexCard);
