@@ -210,9 +210,15 @@ namespace ObneVio.Tests
 			lst.Items[1].Selected = true;
 			Dialogs.Call(f, "OnCategoryActivate", null, EventArgs.Empty);
 			Assert.False(((Button)Dialogs.Get(f, "btnRemove")).Enabled);
+			using (Dialogs d = new Dialogs(DialogResult.Yes))
+			{
+				Dialogs.Call(f, "OnCategoriesKeyDown", null, new KeyEventArgs(Keys.Delete));
+				Assert.Empty(d.Shown);
+			}
 
 			lst.SelectedIndices.Clear();
 			lst.Items[0].Selected = true;
+			Dialogs.Call(f, "OnCategoryActivate", null, EventArgs.Empty);
 			using (Dialogs d = new Dialogs(DialogResult.No, DialogResult.Yes))
 			{
 				Dialogs.Call(f, "OnCategoriesKeyDown", null, new KeyEventArgs(Keys.Delete));

@@ -140,6 +140,8 @@ namespace ObneVio.EvvaTra.TorroVo
             }
             catch (Exception)
             {
+                // Closing the connection also closes the reader if it is still open.
+                connection.Close();
                 throw;
             }
 

@@ -739,6 +739,7 @@ namespace ObneVio.EvvaTra.TorroVo
 			nbdlg.InitDialog();
 			if (nbdlg.ShowDialog() == DialogResult.OK)
 				this.txtDocumentName.Text = nbdlg.TokenString;
+			nbdlg.Dispose();
 		}
 
 		private void btnFolderToken_Click(object sender, System.EventArgs e)
@@ -749,6 +750,7 @@ namespace ObneVio.EvvaTra.TorroVo
 			nbdlg.InitDialog();
 			if (nbdlg.ShowDialog() == DialogResult.OK)
 				this.txtFolder.Text = nbdlg.TokenString;
+			nbdlg.Dispose();
 		}
 
 		private void FillInFields(string strTemplate, bool bLookupAssignments)
@@ -860,6 +862,7 @@ namespace ObneVio.EvvaTra.TorroVo
 					e.CellValue = fb.TokenString;
 					e.Accept = true;
 				}
+				fb.Dispose();
 			}
 		}
 

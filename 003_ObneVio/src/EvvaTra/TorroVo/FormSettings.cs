@@ -77,6 +77,12 @@ namespace ObneVio.EvvaTra.TorroVo
             {
                 components.Dispose();
             }
+            // Ends the repository session that InitDialog opened.
+            if (disposing && m_lfconn != null)
+            {
+                m_lfconn.Terminate();
+                m_lfconn = null;
+            }
             base.Dispose(disposing);
         }
 
@@ -789,7 +795,8 @@ namespace ObneVio.EvvaTra.TorroVo
 				{
 					// Update the list view item
 					//
-					if( cr.CategoryID != lvi.Text )
+					// The default category keeps its localized label.
+					if( !cr.IsDefault && cr.CategoryID != lvi.Text )
 					{
 						lvi.Text = cr.CategoryID;
 					}
@@ -1022,7 +1029,8 @@ namespace ObneVio.EvvaTra.TorroVo
 
 		private void OnCategoriesKeyDown( object sender, KeyEventArgs e )
 		{
-			if( e.KeyCode == Keys.Delete )
+			// The Remove button is disabled for the default category, so the key spares it too.
+			if( e.KeyCode == Keys.Delete && btnRemove.Enabled )
 			{
 				RemoveCategory();
 			}

@@ -101,6 +101,7 @@ namespace ObneVio.EvvaTra.TorroVo
 				{
 					UserSettings.RejectChanges();
 				}	
+				settings.Dispose();
 			}
 		} // Run()
 
