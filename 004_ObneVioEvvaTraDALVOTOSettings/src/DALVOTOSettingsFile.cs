@@ -50,11 +50,15 @@ namespace ObneVio.EvvaTra.DALVOTOSettings
                      xtr.XmlResolver = null;
 
                      //read the settings file
-                     settings.ReadXml(xtr);
-
-                     // The reader is closed only when ReadXml returns. If ReadXml throws, the
-                     // stream stays open until it is finalized.
-                     xtr.Close();
+                     try
+                     {
+                            settings.ReadXml(xtr);
+                     }
+                     finally
+                     {
+                            // Closed even when ReadXml throws, so the file is not left locked.
+                            xtr.Close();
+                     }
 
                      return settings;
               } //end GetSettings
@@ -123,9 +127,11 @@ namespace ObneVio.EvvaTra.DALVOTOSettings
                             try
                             {
                                    // Demand throws SecurityException when the code access policy
-                                   // denies write access to the folder, and that exception moves
-                                   // the save on to LocalApplicationData. An IOException from
-                                   // CreateDirectory is not caught here and leaves the method.
+                                   // denies write access to the folder, and CreateDirectory throws
+                                   // UnauthorizedAccessException when the user may not write there;
+                                   // either moves the save on to LocalApplicationData. Another
+                                   // IOException from CreateDirectory is not caught here and leaves
+                                   // the method.
                                    writepermission.Demand();
 
                                    strSettingsFolder = Path.Combine(strSettingsFolder, SETTINGS_FOLDER);
@@ -134,7 +140,7 @@ namespace ObneVio.EvvaTra.DALVOTOSettings
                                    // saves reuse it and skip these checks.
                                    s_strSettingsFile = Path.Combine(strSettingsFolder, SETTINGS_FILE);
                             }
-                            catch (SecurityException)
+                            catch (Exception ex) when (ex is SecurityException || ex is UnauthorizedAccessException)
                             {
                                    //if we don't have permission to write to the CommonApplicationData folder
                                    //then try the LocalApplicationData folder. This handles the case where Vista
@@ -149,7 +155,7 @@ namespace ObneVio.EvvaTra.DALVOTOSettings
                                           Directory.CreateDirectory(strSettingsFolder);
                                           s_strSettingsFile = Path.Combine(strSettingsFolder, SETTINGS_FILE);
                                    }
-                                   catch (SecurityException)
+                                   catch (Exception ex2) when (ex2 is SecurityException || ex2 is UnauthorizedAccessException)
                                    {
                                           //if we don't have permission to write to the LocalAppplicationData folder
                                           //save the settings file locally -- saves the execution folder

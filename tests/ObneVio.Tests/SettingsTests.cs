@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Runtime.InteropServices;
 using ObneVio.EvvaTra.DALVOTOSettings;
 using Xunit;
 
@@ -58,6 +59,36 @@ namespace ObneVio.Tests
 			Assert.Same(read.Settings[0], readCat.SettingsRow);
 			Assert.Equal("$datavendor$", Assert.Single(readCat.GetTemplateFieldsRows()).DALVOTOField);
 			Assert.Throws<System.Data.StrongTypingException>(() => readCat.Template);
+		}
+
+		[DllImport("libc")]
+		private static extern int seteuid(int euid);
+
+		/// <summary>
+		/// A standard user (nobody) may not create the CommonApplicationData folder, so a first save
+		/// goes to LocalApplicationData (a new folder in the temporary folder).
+		/// </summary>
+		[Fact]
+		public void FirstSaveOfAStandardUserFallsBackToLocalApplicationData()
+		{
+			string strLocal = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
+			Environment.SetEnvironmentVariable("XDG_DATA_HOME", strLocal);
+			Dialogs.Set(typeof(DALVOTOSettingsFile), "s_strSettingsFile", null);
+			LFSettings settings = new LFSettings();
+			settings.Settings.AddSettingsRow(settings.Settings.NewSettingsRow());
+			seteuid(65534);
+			try
+			{
+				DALVOTOSettingsFile.SaveSettings(settings);
+			}
+			finally
+			{
+				seteuid(0);
+				Environment.SetEnvironmentVariable("XDG_DATA_HOME", null);
+				Dialogs.Set(typeof(DALVOTOSettingsFile), "s_strSettingsFile", null);
+			}
+			Assert.True(File.Exists(Path.Combine(strLocal, "Lf/Integration Express-DALVOTO/settings.xml")));
+			Directory.Delete(strLocal, true);
 		}
 
 		[Fact]
