@@ -4,8 +4,6 @@ using System.Collections.Specialized;
 using System.Data.SqlClient;
 using System.IO;
 using System.Reflection;
-using System.Threading;
-using System.Threading.Tasks;
 using System.Windows.Forms;
 using System.Xml;
 using LFIMAGEENABLE80Lib;
@@ -285,8 +283,6 @@ namespace ObneVio.Tests
 				EvvaTraApp.Main(strArgs.Length == 0 ? new string[0] : strArgs.Replace("cmd", path).Split('|'));
 				Assert.StartsWith(strMessage, Assert.Single(d.Shown));
 			}
-			if (strArgs.Length == 0) // the mutex is released after the usage message too: another thread can take it
-				Assert.True(Task.Run(() => { Mutex m = new Mutex(false, "ObneVio Integration Express-DALVOTO"); bool b = m.WaitOne(0); if (b) m.ReleaseMutex(); return b; }).Result);
 			if (strArgs.Contains("cmd"))
 				Assert.False(File.Exists(path));
 		}

@@ -26,7 +26,6 @@ namespace ObneVio.EvvaTra.EvvaTra
         private LFIMAGEENABLE80Lib.IImageEnable m_ImageEnable ;
 
         private bool m_bCanCreateFolders = false;
-        private bool m_bCanCreateDocuments = false;
 
         #region Constructors
 
@@ -95,7 +94,7 @@ namespace ObneVio.EvvaTra.EvvaTra
             LFSO83Lib.ILFFolder lff;
             lff = CheckFolder();
 
-            if (!m_bCanCreateDocuments)
+            if (!m_bCanCreateFolders)
             {
               if (!lff.EffectiveRights.get_HasRight((LFSO83Lib.Access_Right) AR_CREATE_DOCUMENT))
               {
@@ -103,7 +102,7 @@ namespace ObneVio.EvvaTra.EvvaTra
               }
               else
               {
-                m_bCanCreateDocuments = true;
+                m_bCanCreateFolders = true;
               }
             }
 
