@@ -217,8 +217,14 @@ namespace ObneVio.EvvaTra.EvvaTra
             m_ndsCommand = new NewDataSet();
             TextReader tr = new StreamReader(szFileName);
             XmlTextReader xtr = new XmlTextReader(tr);
-            m_ndsCommand.ReadXml(xtr);
-            xtr.Close();
+            try
+            {
+                m_ndsCommand.ReadXml(xtr);
+            }
+            finally
+            {
+                xtr.Close();
+            }
 
             LoadSettings();
             Initialize();
@@ -236,8 +242,14 @@ namespace ObneVio.EvvaTra.EvvaTra
                 m_ndsCommand = new NewDataSet();
                 FileStream fs = new FileStream(szFileName, FileMode.Open);
                 XmlTextReader xtr = new XmlTextReader(fs);
-                m_ndsCommand.ReadXml(xtr);
-                xtr.Close();
+                try
+                {
+                    m_ndsCommand.ReadXml(xtr);
+                }
+                finally
+                {
+                    xtr.Close();
+                }
             }
         }
 
@@ -565,11 +577,13 @@ namespace ObneVio.EvvaTra.EvvaTra
                         li.Username = WA_USER_NAME;
                     li.Password = SecureData.LFSecureData.Encrypt(m_strPassword);
                 }
+                fli.Dispose();
             }
             else
             {
                 // Cancelling aborts the whole requested action. The user name and password fields
                 // keep whatever they held before.
+                fli.Dispose();
                 LoginCancelledException lcex = new LoginCancelledException(EvvaTraResources.GetString("ActionCancelled"));
                 throw lcex;
             }

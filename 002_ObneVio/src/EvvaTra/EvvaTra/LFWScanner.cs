@@ -75,12 +75,14 @@ namespace ObneVio.EvvaTra.EvvaTra
             }
           }
 
-          LFSO83Lib.LFApplication lfa = new LFSO83Lib.LFApplicationClass();
-          m_lfdb = lfa.ConnectToDatabase(m_strDatabase, m_strServerName, m_strUser, m_strPassword);
-          LFSO83Lib.LFConnection lfc = m_lfdb.CurrentConnection;
+          LFSO83Lib.LFConnection lfc = null;
 
           try
           {
+            LFSO83Lib.LFApplication lfa = new LFSO83Lib.LFApplicationClass();
+            m_lfdb = lfa.ConnectToDatabase(m_strDatabase, m_strServerName, m_strUser, m_strPassword);
+            lfc = m_lfdb.CurrentConnection;
+
             // if fail, return error to DALVOTOScan requesting lfScan
             if (!lfc.get_HasFeatureRight((LFSO83Lib.Feature_Right) FR_SCAN))
             {
@@ -141,7 +143,7 @@ namespace ObneVio.EvvaTra.EvvaTra
 			      {
 				      AddTableEntry(nSessionID.ToString());
 			      }
-			      catch (SqlException ex)
+			      catch (Exception ex)
 			      {
                 //if table insert failed, delete document
                 lfd.Delete();
@@ -159,7 +161,8 @@ namespace ObneVio.EvvaTra.EvvaTra
           }
           finally
           {
-            lfc.Terminate();
+            if (lfc != null)
+              lfc.Terminate();
             m_lfdb = null;
           }
 
