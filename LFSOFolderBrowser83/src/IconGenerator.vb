@@ -22,8 +22,8 @@ Friend Class IconGenerator
     ' Number of IconOverlays combinations, None included.
     Const OverlayCombinations As Integer = 2
 
-    Private ReadOnly templates(2, 1) As Bitmap
-    Private ReadOnly icons(2, 1) As Bitmap
+    Private ReadOnly templates(IconEntryType.RecordSeries, IconNodeState.Opened) As Bitmap
+    Private ReadOnly icons(IconEntryType.RecordSeries, IconNodeState.Opened) As Bitmap
     Private ReadOnly overlayImages As New Dictionary(Of IconOverlays, Bitmap)
 
     ''' <summary>
@@ -66,8 +66,8 @@ Friend Class IconGenerator
     ''' colour, overlay combination.
     ''' </summary>
     Public Sub AddToIconList(ByVal list As ImageList)
-        For entryType As Integer = 0 To 2
-            For state As Integer = 0 To 1
+        For entryType As Integer = 0 To IconEntryType.RecordSeries
+            For state As Integer = 0 To IconNodeState.Opened
                 For Each c As Color In DefaultColors
                     For overlays As Integer = 0 To OverlayCombinations - 1
                         Dim image As Bitmap

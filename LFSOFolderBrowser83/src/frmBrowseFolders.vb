@@ -85,7 +85,7 @@ Friend Class frmBrowseFolders
     End Sub
 
     ''' <summary>
-    ''' The order of this list is the order passed to IconGenerator.DefaultColors at 313.
+    ''' The order of this list is the order passed to IconGenerator.DefaultColors.
     ''' </summary>
     Private Shared ReadOnly ColorList() As Integer = New Integer() {Color_lightgreen, Color_lightyellow, Color_lightRed, Color_pink, Color_lavendar, Color_lightBlue, Color_White, Color_olive, Color_lightOlive, Color_tan, Color_lightOrange, Color_blue, Color_grey, Color_green, Color_brown, Color_Orange, Color_purple, Color_steelGrey, Color_darkgrey, Color_DarkGreen, Color_DarkOlive, Color_Red, Color_DarkPurple, Color_DarkBLue, Color_SuperDarkGrey, Color_Unspecified}
     Private iconGen As IconGenerator
@@ -98,7 +98,7 @@ Friend Class frmBrowseFolders
     'Method that converts a languageISO value returned from the registry (ie "ar-IQ") and converts it to one of the supported language
     'codes for resource retrieval (ie "ara")
     Function LanguageISOToLanguage(ByVal strLanguageISO As String) As String
-        ' Input must already be lower-case, as InitializeTree does at 296, and must not be
+        ' Input must already be lower-case, as InitializeTree does, and must not be
         ' Nothing. Matching is by prefix, so "ar-iq" gives "ara" and "es-mx" gives "esp". Anything
         ' unmatched, such as "pt-pt" or "zh-tw", falls back to "eng".
         If (strLanguageISO.StartsWith("ar")) Then
@@ -132,12 +132,12 @@ Friend Class frmBrowseFolders
 	''' least one subfolder.
 	''' </summary>
 	Public Sub InitializeTree()
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrHandler
 
         Dim ExpandAll As Boolean
-        Dim lTemp As Integer
+        Dim lSegment As Integer
         Dim rootNode As System.Windows.Forms.TreeNode
-        Dim strRootCap As String
+        Dim strRootID As String
         Dim strDatabase As String
         Dim strNodeText As String
         Dim MyNode As System.Windows.Forms.TreeNode
@@ -203,7 +203,7 @@ Friend Class frmBrowseFolders
         iconGen.ObnevioIcon(IconGenerator.IconEntryType.RecordSeries, IconGenerator.IconNodeState.Opened) = CType(imlSmallStaticIcons.Images("RecordSeriesOpen.ico"), Bitmap)
 
         ' The static images are copied after the generated ones so that key lookups such as
-        ' ICON_CLOSEDFOLDER at 340 and 514 resolve in the list the tree actually uses.
+        ' ICON_CLOSEDFOLDER resolve in the list the tree actually uses.
         iconGen.AddToIconList(imlSmallDynamicIcons)
         For Each strIconKey In imlSmallStaticIcons.Images.Keys
             imlSmallDynamicIcons.Images.Add(strIconKey, imlSmallStaticIcons.Images(strIconKey))
@@ -215,25 +215,25 @@ Friend Class frmBrowseFolders
 
         ' The root's key and Tag are entry ID 1. GetSubFolders and cmdOK_Click parse the Tag with
         ' CInt.
-        strRootCap = "1"
+        strRootID = "1"
         With tvwFolders
-            rootNode = .Nodes.Add(strRootCap, strDatabase, ICON_CLOSEDFOLDER, ICON_OPENFOLDER)
+            rootNode = .Nodes.Add(strRootID, strDatabase, ICON_CLOSEDFOLDER, ICON_OPENFOLDER)
             .SelectedNode = rootNode
             .ShowRootLines = True
             .PathSeparator = "\"
         End With
-        rootNode.Tag = strRootCap
+        rootNode.Tag = strRootID
         GetSubFolders(rootNode, False)
         If rootNode.GetNodeCount(False) > 0 Then
             rootNode.Expand()
             ''Check if there is an original path specified for the search, if so, expand
             ''Note that the original path is only expanded to the length of one folder beyond root
             If Len(gstrInitialPath) <> 0 Then
-                ' lTemp counts path segments. While it is 1, a segment equal to the repository
-                ' name is skipped. Any other first segment bumps lTemp to 2 and is searched among
+                ' lSegment counts path segments. While it is 1, a segment equal to the repository
+                ' name is skipped. Any other first segment bumps lSegment to 2 and is searched among
                 ' the root's children. For example, with repository "Repo", both "\Repo\A\B" and
                 ' "A\B" look up A under the root and then B under A.
-                lTemp = 1
+                lSegment = 1
                 LastNode = rootNode  'Initialize node scan to first folder node
                 strNodeText = gstrInitialPath
                 Do
@@ -249,12 +249,12 @@ Friend Class frmBrowseFolders
                         SubStringPos = Len(strNodeText) + 1
                     End If
                     strAlternateDir = Strings.Left(strNodeText, SubStringPos - 1)
-                    If lTemp = 1 Then
+                    If lSegment = 1 Then
                         If (StrComp(LastNode.Text, gstrDatabase, CompareMethod.Text) <> 0 And Len(strAlternateDir) > 0) Or StrComp(strAlternateDir, gstrDatabase, CompareMethod.Text) <> 0 Then
-                            lTemp = lTemp + 1
+                            lSegment = lSegment + 1
                         End If
                     End If
-                    If lTemp <> 1 Then
+                    If lSegment <> 1 Then
                         MyNode = LastNode.FirstNode
                         bFound = False
                         Do While Not MyNode Is Nothing
@@ -267,7 +267,7 @@ Friend Class frmBrowseFolders
                         ' The substring fallback is tried only for the first folder below the
                         ' root. Once it matches, ExpandAll stays set, so every later segment may
                         ' also match partially.
-                        If (Not bFound) And (lTemp = 2 Or ExpandAll) Then
+                        If (Not bFound) And (lSegment = 2 Or ExpandAll) Then
                             'We haven't found a direct match, but we may have encountered a 
                             'case where we have partial information.  This section will try
                             'to expand a partially matched node (only if the entire tree is expanded)
@@ -282,7 +282,7 @@ Friend Class frmBrowseFolders
                             Loop
                         End If
                         If bFound Then
-                            ' A lone child whose Tag is 0 is the placeholder added at 514. It must
+                            ' A lone child whose Tag is 0 is the placeholder added in GetSubFolders. It must
                             ' be removed before loading, or it would stay among the real
                             ' subfolders.
                             If MyNode.GetNodeCount(False) = 1 Then
@@ -308,14 +308,14 @@ Friend Class frmBrowseFolders
                     ' When no backslash remains, SubStringPos is past the end, Mid returns
                     ' nothing, and the loop ends.
                     strNodeText = Mid(strNodeText, SubStringPos + 1)
-                    lTemp = lTemp + 1
+                    lSegment = lSegment + 1
                 Loop While Len(strNodeText) > 0
             End If
         End If
 
         Me.Cursor = System.Windows.Forms.Cursors.Default
         Exit Sub
-Error_Renamed:
+ErrHandler:
         Me.Close()
         Me.Cursor = System.Windows.Forms.Cursors.Default
     End Sub
@@ -328,7 +328,7 @@ Error_Renamed:
     Private Sub GetSubFolders(ByRef ParentNode As System.Windows.Forms.TreeNode, ByRef CheckChildren As Boolean)
         Dim RestoreCursor As Boolean
         Dim TmpNode As System.Windows.Forms.TreeNode
-        Dim bIsReference As Boolean
+        Dim bHasColor As Boolean
         Dim vtFolder As LFSO83Lib.LFFolder
         Dim NewNode As System.Windows.Forms.TreeNode
         Dim fhasShortcuts As Boolean
@@ -368,7 +368,7 @@ Error_Renamed:
         lEntryParams.IncludeShortcuts = True
 
         lEntryParams.TocTypeFilter = LFSO83Lib.Entry_Filter.LFTOCTypeFilter_Folder
-        ' The 500 here matches the PreloadData step at 475, so change both together. With 1200
+        ' The 500 here matches the PreloadData step below, so change both together. With 1200
         ' rows, preloading happens at rows 500 and 1000.
         lEntry = vtFolder.GetEntryListing(lEntryParams, 500)
 
@@ -393,10 +393,10 @@ Error_Renamed:
             'Get the lightweight node color
             folderColor = System.Drawing.Color.Black
             ' Both a null colour and 0 leave folderColor black.
-            bIsReference = Not IsDBNull(lEntry.DatumByColType(i, LFSO83Lib.Column_Type.LFCT_EntryFolderColor))
-            If bIsReference Then
+            bHasColor = Not IsDBNull(lEntry.DatumByColType(i, LFSO83Lib.Column_Type.LFCT_EntryFolderColor))
+            If bHasColor Then
                 nColor = lEntry.DatumByColType(i, LFSO83Lib.Column_Type.LFCT_EntryFolderColor)
-                If nColor <> 0 Then
+                If nColor <> Color_Unspecified Then
                     ' Convert from the stored COLORREF value to a normal color.
                     folderColor = ColorTranslator.FromWin32(nColor)
                 End If
@@ -420,7 +420,7 @@ Error_Renamed:
                         ' makes the expand glyph appear until BeforeExpand replaces it with real
                         ' children.
                         TmpNode = NewNode.Nodes.Add("", "", ICON_CLOSEDFOLDER)
-                        TmpNode.Tag = CStr(0)
+                        TmpNode.Tag = "0"
                         TmpNode.Collapse()
                     End If
                 End If
@@ -511,7 +511,6 @@ ErrHandler:
     Private Sub tvwFolders_BeforeExpand(ByVal eventSender As System.Object, ByVal eventArgs As System.Windows.Forms.TreeViewCancelEventArgs) Handles tvwFolders.BeforeExpand
         Dim pNode As System.Windows.Forms.TreeNode = eventArgs.Node
         Dim RestoreCursor As Boolean
-        Dim TmpNode As System.Windows.Forms.TreeNode
 
         On Error GoTo ErrHandler
         'Change the cursor
@@ -534,8 +533,6 @@ ErrHandler:
         If pNode.GetNodeCount(False) > 0 Then
             System.Windows.Forms.Application.DoEvents()
         End If
-
-        TmpNode = pNode.FirstNode
 
         tvwFolders.Refresh()
         If RestoreCursor Then
