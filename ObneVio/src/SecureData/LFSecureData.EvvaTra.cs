@@ -46,19 +46,19 @@ namespace ObneVio.SecureData
     /// </param>
     public static string Decrypt(string strEncrypted)
     {
-      int strLength = strEncrypted.Length/3;
-      StringBuilder strDecrypted = new StringBuilder("");
+      int intLength = strEncrypted.Length/3;
+      StringBuilder sbDecrypted = new StringBuilder("");
       int keyLength = m_strKey.Length;
-      char intCurCharVal;
-      for (int i = 0; i < strLength; i++)
+      char chCurCharVal;
+      for (int i = 0; i < intLength; i++)
       {
-        intCurCharVal = (char) ((strEncrypted[i * 3] - 48) * 100 + 
+        chCurCharVal = (char) ((strEncrypted[i * 3] - 48) * 100 + 
           (strEncrypted[i * 3 + 1] - 48) * 10 + 
           strEncrypted[i * 3 + 2] - 48);
-        strDecrypted.Append((char) (intCurCharVal ^ (m_strKey[i % keyLength])));
+        sbDecrypted.Append((char) (chCurCharVal ^ (m_strKey[i % keyLength])));
       }
 
-      return strDecrypted.ToString();
+      return sbDecrypted.ToString();
     }
   }
 }

@@ -280,8 +280,7 @@ namespace ObneVio.EvvaTra.EvvaTra
             get
             {
                 // Only the first settings row is used for every server and database value.
-                string strDatabase = m_Settings.Settings[0].DatabaseName;
-                return strDatabase;
+                return m_Settings.Settings[0].DatabaseName;
             }
         }
 
@@ -292,8 +291,7 @@ namespace ObneVio.EvvaTra.EvvaTra
         {
             get
             {
-                string strServerName = m_Settings.Settings[0].ServerName;
-                return strServerName;
+                return m_Settings.Settings[0].ServerName;
             }
         }
 
@@ -317,8 +315,7 @@ namespace ObneVio.EvvaTra.EvvaTra
                 // on every read.
                 if (m_strFolder == null || m_strFolder.Length == 0)
                 {
-                    string strCategoryFolder = m_Category.Folder;
-                    m_strFolder = FillInTokens(strCategoryFolder);
+                    m_strFolder = FillInTokens(m_Category.Folder);
                 }
                 return m_strFolder;
             }
@@ -414,8 +411,7 @@ namespace ObneVio.EvvaTra.EvvaTra
             {
                 NewDataSet.ImageDataRow idr = m_ndsCommand.ImageData[0];
                 NewDataSet.ImageRow ir = idr.GetImageRows()[0];
-                string strID = ir.id;
-                return strID;
+                return ir.id;
             }
         }
 
@@ -563,8 +559,7 @@ namespace ObneVio.EvvaTra.EvvaTra
             // replace the stored credentials unless the user chooses to.
             fli.RememberUserName = !m_bForceLogin;
             fli.InitDialog();
-            DialogResult dr = fli.ShowDialog();
-            if (dr == DialogResult.OK)
+            if (fli.ShowDialog() == DialogResult.OK)
             {
                 m_strUserName = fli.UserName;
                 m_strPassword = fli.Password;
@@ -584,8 +579,7 @@ namespace ObneVio.EvvaTra.EvvaTra
                 // Cancelling aborts the whole requested action. The user name and password fields
                 // keep whatever they held before.
                 fli.Dispose();
-                LoginCancelledException lcex = new LoginCancelledException(EvvaTraResources.GetString("ActionCancelled"));
-                throw lcex;
+                throw new LoginCancelledException(EvvaTraResources.GetString("ActionCancelled"));
             }
         }
         #endregion
@@ -634,8 +628,7 @@ namespace ObneVio.EvvaTra.EvvaTra
             {
                 // The message is "no category", but the exception type is the one callers catch
                 // for an absent template.
-                TemplateNotSetException tnex = new TemplateNotSetException(EvvaTraResources.GetString("NoCategoryFound"));
-                throw tnex;
+                throw new TemplateNotSetException(EvvaTraResources.GetString("NoCategoryFound"));
             }
         }
         #endregion
@@ -691,7 +684,6 @@ namespace ObneVio.EvvaTra.EvvaTra
         private void ShowDBLoginScreen()
         {
             SqlConnection sqlConn = new SqlConnection();
-            string strConn;
 
             TorroVo.FormDatabaseLogin form = new TorroVo.FormDatabaseLogin();
             bool bHaveConnection = false;
@@ -712,8 +704,7 @@ namespace ObneVio.EvvaTra.EvvaTra
                     csb.InitialCatalog = DBDatabase ?? "";
                     csb.UserID = m_strDBUserName ?? "";
                     csb.Password = m_strDBPassword ?? "";
-                    strConn = csb.ConnectionString;
-                    sqlConn.ConnectionString = strConn;
+                    sqlConn.ConnectionString = csb.ConnectionString;
                     try
                     {
                         // The connection is opened only to test the credentials and is closed
@@ -734,8 +725,7 @@ namespace ObneVio.EvvaTra.EvvaTra
                 }
                 else
                 {
-                    LoginCancelledException lcex = new LoginCancelledException(EvvaTraResources.GetString("ActionCancelled"));
-                    throw lcex;
+                    throw new LoginCancelledException(EvvaTraResources.GetString("ActionCancelled"));
                 }
             }
         }
@@ -785,7 +775,6 @@ namespace ObneVio.EvvaTra.EvvaTra
             bool bToken = false;
             StringBuilder sbToken = new StringBuilder();
             StringBuilder sbCooked = new StringBuilder();
-            string strCooked;
 
             foreach (char ch in strRaw.ToCharArray())
             {
@@ -803,8 +792,7 @@ namespace ObneVio.EvvaTra.EvvaTra
                         {
                             try
                             {
-                                strCooked = GetTokenValue(sbToken.ToString());
-                                sbCooked.Append(strCooked);
+                                sbCooked.Append(GetTokenValue(sbToken.ToString()));
                             }
                             catch (TokenNotFoundException)
                             {
@@ -842,8 +830,7 @@ namespace ObneVio.EvvaTra.EvvaTra
                 sbCooked.Append(sbToken);
             }
 
-            string strRetVal = sbCooked.ToString();
-            return strRetVal;
+            return sbCooked.ToString();
         }
 
         /// <summary>

@@ -868,7 +868,7 @@ namespace ObneVio.EvvaTra.EvvaTra
 			}
 			else
 			{
-				strConnection = strConnection = string.Format ( "Server={0}; Database={1}; Integrated Security=SSPI",  strDBServer, strDBDatabase); 
+				strConnection = string.Format ( "Server={0}; Database={1}; Integrated Security=SSPI",  strDBServer, strDBDatabase); 
 			}
 
 			return strConnection;

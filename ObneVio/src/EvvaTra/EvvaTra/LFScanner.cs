@@ -227,8 +227,8 @@ namespace ObneVio.EvvaTra.EvvaTra
 				SqlCommand myCommand = new SqlCommand(szSQLInsert);
 				// A null ID is stored as an empty string, since AddWithValue does not send null as
 				// a database NULL.
-				myCommand.Parameters.AddWithValue("@HTEID", (object)m_strHTEID ?? string.Empty);
-				myCommand.Parameters.AddWithValue("@LFID", (object)strLFID ?? string.Empty);
+				myCommand.Parameters.AddWithValue("@HTEID", m_strHTEID ?? string.Empty);
+				myCommand.Parameters.AddWithValue("@LFID", strLFID ?? string.Empty);
 				myCommand.Connection = myConnection;
 				myCommand.ExecuteNonQuery();
 			}

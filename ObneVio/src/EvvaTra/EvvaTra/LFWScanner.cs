@@ -60,7 +60,7 @@ namespace ObneVio.EvvaTra.EvvaTra
         public override void Process()
         {
           bool bLFLoaded = false;
-          int nSessionID;
+          int nLFID;
 
           if (!(m_ImageEnable.IsObneVioOpen()))
           {
@@ -119,7 +119,7 @@ namespace ObneVio.EvvaTra.EvvaTra
               lfv = m_lfdb.GetVolumeByName(Volume);
             LFSO83Lib.ILFDocument lfd = new LFSO83Lib.LFDocumentClass();
             lfd.Create(m_strDocumentName, (LFSO83Lib.LFFolder)lff, lfv, true);
-            nSessionID = lfd.ID;
+            nLFID = lfd.ID;
 
             // set field values for new entry
             if ((m_strIndexCard != null) && (m_strIndexCard.Length > 0))
@@ -141,7 +141,7 @@ namespace ObneVio.EvvaTra.EvvaTra
             // write record to database
 			      try
 			      {
-				      AddTableEntry(nSessionID.ToString());
+				      AddTableEntry(nLFID.ToString());
 			      }
 			      catch (Exception ex)
 			      {
@@ -169,7 +169,7 @@ namespace ObneVio.EvvaTra.EvvaTra
           EvvaTra.LFWLogin(m_ImageEnable, m_strDatabase, m_strServerName, m_strUser, m_strPassword, m_strDatabaseType);
 
           // open scan window for created entry
-          m_ImageEnable.ShowScanWindow(nSessionID);
+          m_ImageEnable.ShowScanWindow(nLFID);
         }
 
         /// <summary>
@@ -183,8 +183,8 @@ namespace ObneVio.EvvaTra.EvvaTra
         {
           string strPath = "";
 
-          string[] strFolder = m_strFolder.Split('\\');
-          foreach (string strSubFolder in strFolder)
+          string[] strSubFolders = m_strFolder.Split('\\');
+          foreach (string strSubFolder in strSubFolders)
           {
             strPath = VerifyFolderExists(strSubFolder, strPath);
           }
@@ -245,8 +245,8 @@ namespace ObneVio.EvvaTra.EvvaTra
               }
             }
 
-            LFSO83Lib.LFFolder lfftemp = new LFSO83Lib.LFFolderClass();
-            lfftemp.Create(strSubFolder, parent, false);
+            LFSO83Lib.LFFolder lffNew = new LFSO83Lib.LFFolderClass();
+            lffNew.Create(strSubFolder, parent, false);
           }
 
           return strFolderPath;
@@ -269,7 +269,7 @@ namespace ObneVio.EvvaTra.EvvaTra
           foreach (System.Collections.DictionaryEntry de in m_dFields)
           {
             int nFieldSize = 0; //used for text fields
-            long lMaxSize = 0; //for numeric fields
+            long lFieldValue = 0; //for numeric fields
             string strFieldName = (string) de.Key;
             string strFieldValue = (string) de.Value;
             LFSO83Lib.ILFTemplateField lftf = (LFSO83Lib.ILFTemplateField) lft.get_ItemByName(strFieldName);
@@ -291,24 +291,24 @@ namespace ObneVio.EvvaTra.EvvaTra
                   break;
 
                 case LFSO83Lib.Field_Type.LFFT_NUMERIC:
-                  lMaxSize = Convert.ToInt64(strFieldValue);
+                  lFieldValue = Convert.ToInt64(strFieldValue);
 
-                  if (lMaxSize > MAX_LONGINT)
+                  if (lFieldValue > MAX_LONGINT)
                   {
                     throw new EvvaTra.NumericFieldValueTooLargeException(
                       string.Format(EvvaTraResources.GetString("NumericValueTooLarge"),
-                      strFieldName, lMaxSize, MAX_LONGINT));
+                      strFieldName, lFieldValue, MAX_LONGINT));
                   }
                   break;
 
                 case LFSO83Lib.Field_Type.LFFT_SMALLINT:
-                  lMaxSize = Convert.ToInt64(strFieldValue);
+                  lFieldValue = Convert.ToInt64(strFieldValue);
 
-                  if (lMaxSize > MAX_INT)
+                  if (lFieldValue > MAX_INT)
                   {
                     throw new EvvaTra.NumericFieldValueTooLargeException(
                       string.Format(EvvaTraResources.GetString("NumericValueTooLarge"),
-                      strFieldName, lMaxSize, MAX_INT));
+                      strFieldName, lFieldValue, MAX_INT));
                   }
                   break;
 
