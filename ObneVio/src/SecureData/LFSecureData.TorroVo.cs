@@ -22,7 +22,7 @@ namespace ObneVio.SecureData
 			for(int i=0;i<strPlainText.Length;i++)
 			{
 						
-				int byteCipher = (int)(strPlainText[i] ^ (char)m_strKey[i % keyLen]);
+				int byteCipher = strPlainText[i] ^ m_strKey[i % keyLen];
 				if(byteCipher < 1000)
 					encryptText.AppendFormat(convToString,byteCipher);
 				else
@@ -43,7 +43,7 @@ namespace ObneVio.SecureData
 				char decryptByte = (char)(  (strEncrypted[i*3] - '0') *100
 															+ (strEncrypted[i*3+1] - '0') *10 
 															+ (strEncrypted[i*3+2] - '0') );
-				decryptText.Append((char)(decryptByte ^ (char)m_strKey[i % keyLen]));
+				decryptText.Append((char)(decryptByte ^ m_strKey[i % keyLen]));
 			}
 			return decryptText.ToString();
 		}

@@ -58,7 +58,6 @@ namespace ObneVio.EvvaTra.TorroVo
         public bool PrepareDatabase() 
         {
             SqlConnection connection = new SqlConnection();
-            string connString;
 
             // Check whether to ask for login.  If so, show the login dialog.
             if (m_bAskForLogin)
@@ -85,8 +84,7 @@ namespace ObneVio.EvvaTra.TorroVo
                         builder.InitialCatalog = m_strDatabase ?? string.Empty;
                         builder.UserID = m_strUserName ?? string.Empty;
                         builder.Password = m_strPassword ?? string.Empty;
-                        connString = builder.ConnectionString;
-                        connection.ConnectionString = connString;
+                        connection.ConnectionString = builder.ConnectionString;
 
                         // Test the connection
                         try
@@ -111,8 +109,7 @@ namespace ObneVio.EvvaTra.TorroVo
                 builder.DataSource = m_strServer ?? string.Empty;
                 builder.InitialCatalog = m_strDatabase ?? string.Empty;
                 builder.IntegratedSecurity = true;
-                connString = builder.ConnectionString;
-                connection.ConnectionString = connString;
+                connection.ConnectionString = builder.ConnectionString;
                 // With AskForLogin false this uses Windows authentication. A failed open throws
                 // straight out of the method and no dialog is shown.
                 connection.Open();

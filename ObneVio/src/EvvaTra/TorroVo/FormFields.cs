@@ -507,7 +507,7 @@ namespace ObneVio.EvvaTra.TorroVo
 			if (!m_CatRow.IsDocumentNameNull() && m_CatRow.DocumentName.Length > 0)
 				this.txtDocumentName.Text = m_CatRow.DocumentName;
 			else
-				this.txtDocumentName.Text = "$hteid$";
+				this.txtDocumentName.Text = TorroVo.DEFAULT_NAME;
 
 			// Intialize miscellaneous event handlers
 			this.cmbTemplate.SelectionChangeCommitted += new EventHandler(this.OnTemplateChange);
@@ -650,14 +650,13 @@ namespace ObneVio.EvvaTra.TorroVo
 					if (txtDocumentName.TextLength > 0)
 						m_CatRow.DocumentName = txtDocumentName.Text;
 					else
-						m_CatRow.DocumentName = "$hteid$";
+						m_CatRow.DocumentName = TorroVo.DEFAULT_NAME;
 				
 					// Check index card selection, since we are now committed
 					if (cmbTemplate.Text.Length == 0)
 					{
-						 string s = TorroVo.GetString("TemplateNotSet");
 						MessageBox.Show(
-							s,
+							TorroVo.GetString("TemplateNotSet"),
 							TorroVo.GetString("AppTitle"),
 							MessageBoxButtons.OK,
 							MessageBoxIcon.Exclamation);

@@ -31,8 +31,8 @@ namespace ObneVio.EvvaTra.TorroVo
 		private System.Windows.Forms.Button btnHelp;
 
 		/// <summary>
-		/// Opened in InitDialog and handed to FormFields. This form terminates it only when the
-		/// license check fails.
+		/// Opened in InitDialog and handed to FormFields. This form terminates it when the
+		/// license check fails and when the form is disposed.
 		/// </summary>
 		private LFSO83Lib.LFConnection m_lfconn;
 

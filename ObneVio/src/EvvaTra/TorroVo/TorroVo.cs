@@ -175,9 +175,9 @@ namespace ObneVio.EvvaTra.TorroVo
 					foreach (LFSettings.CategoryRow row in setRow.GetCategoryRows())
 					{
 						row.SetTemplateNull();
-						foreach (LFSettings.TemplateFieldsRow row1 in row.GetTemplateFieldsRows())
+						foreach (LFSettings.TemplateFieldsRow tfr in row.GetTemplateFieldsRows())
 						{
-							row1.Delete();	
+							tfr.Delete();	
 						}
                         row.SetFolderNull();
                         row.SetVolumeNull();
