@@ -146,10 +146,10 @@ namespace ObneVio.EvvaTra.DALVOTOSettings
                                    //then try the LocalApplicationData folder. This handles the case where Vista
                                    // is running in UAC mode and we don't have permission to save in ProgramData
                                    strSettingsFolder = System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData);
-                                   FileIOPermission perm2 = new FileIOPermission(FileIOPermissionAccess.Write, strSettingsFolder);
+                                   FileIOPermission localWritePermission = new FileIOPermission(FileIOPermissionAccess.Write, strSettingsFolder);
                                    try
                                    {
-                                          perm2.Demand();
+                                          localWritePermission.Demand();
 
                                           strSettingsFolder = Path.Combine(strSettingsFolder, SETTINGS_FOLDER);
                                           Directory.CreateDirectory(strSettingsFolder);
